@@ -105,11 +105,13 @@ Module LDAPAddress
                     Catch ex As Exception
                     End Try
                 End If
-                Try
-                    LDAPDir = New DirectoryEntry("LDAP://" & org)
-                    res = findEmail(LDAPDir, CN)
-                Catch ex As Exception
-                End Try
+                If res = "" Then
+                    Try
+                        LDAPDir = New DirectoryEntry("LDAP://" & org)
+                        res = findEmail(LDAPDir, CN)
+                    Catch ex As Exception
+                    End Try
+                End If
                 If res = "" Then
                     Try
                         LDAPDir = New DirectoryEntry("LDAP://" & userDomain)
