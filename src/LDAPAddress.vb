@@ -163,6 +163,8 @@ Module LDAPAddress
                 If xmlMailAddrNode IsNot Nothing Then
                     myNode = xmlMailAddrNode.Attributes.GetNamedItem("maildomain")
                     File.WriteAllText(Path.GetTempPath & "LDAPAddress.txt", CN.ToLower & "@" & myNode.Value)
+                ElseIf domain.IndexOf(org & ".", StringComparison.CurrentCultureIgnoreCase) >= 0 Then
+                    File.WriteAllText(Path.GetTempPath & "LDAPAddress.txt", CN.ToLower & "@" & domain)
                 Else
                     File.WriteAllText(Path.GetTempPath & "LDAPAddress.txt", CN.ToLower & "@" & org & ".unknown")
                 End If

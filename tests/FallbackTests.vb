@@ -4,6 +4,7 @@ Public Class FallbackTests
     Public Sub MappingFileGivesTheOrgsMailDomain()
         Assert.Equal("user9@org1.example", Run("/o=Org1/ou=Site/cn=Recipients/cn=User9", True))
         Assert.Equal("user9@Org2.unknown", Run("/o=Org2/ou=Site/cn=Recipients/cn=User9", True))
+        Assert.Equal("user9@org2.example", Run("/o=Org2/ou=Site/cn=Recipients/cn=User9" & vbCrLf & "pc1.org2.example", True))
     End Sub
 
     <Fact>
