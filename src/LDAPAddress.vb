@@ -11,8 +11,8 @@ Module LDAPAddress
     Sub Main()
 
         Dim iPos As Short
-        Dim iPos2 As Short
-        Dim iPos3 As Short
+        Dim iTries As Short
+        Dim iStart As Short
 
         Dim LDAPDir As DirectoryEntry
         Dim res As String
@@ -50,30 +50,30 @@ Module LDAPAddress
         ' The org is taken from the last "/o=" up to the next "/", e.g.
         ' "/o=Org1/ou=Site/cn=Recipients/cn=user1" gives org "Org1" and CN "user1". With no
         ' following slash, the rest of the string is taken.
-        iPos3 = userInfo.LastIndexOf("/o=", StringComparison.CurrentCultureIgnoreCase)
-        If iPos3 < 0 Then
+        iStart = userInfo.LastIndexOf("/o=", StringComparison.CurrentCultureIgnoreCase)
+        If iStart < 0 Then
             org = ""
         Else
-            iPos3 = iPos3 + 3
-            iPos = userInfo.IndexOf("/", iPos3)
-            If iPos > iPos3 Then
-                org = userInfo.Substring(iPos3, iPos - iPos3)
+            iStart = iStart + 3
+            iPos = userInfo.IndexOf("/", iStart)
+            If iPos > iStart Then
+                org = userInfo.Substring(iStart, iPos - iStart)
             Else
-                org = userInfo.Substring(iPos3)
+                org = userInfo.Substring(iStart)
             End If
         End If
         Dim CN As String
         CN = ""
-        iPos3 = userInfo.LastIndexOf("/cn=", StringComparison.CurrentCultureIgnoreCase)
-        If iPos3 < 0 Then
+        iStart = userInfo.LastIndexOf("/cn=", StringComparison.CurrentCultureIgnoreCase)
+        If iStart < 0 Then
             CN = ""
         Else
-            iPos3 = iPos3 + 4
-            iPos = userInfo.IndexOf("/", iPos3)
-            If iPos > iPos3 Then
-                CN = userInfo.Substring(iPos3, iPos - iPos3)
+            iStart = iStart + 4
+            iPos = userInfo.IndexOf("/", iStart)
+            If iPos > iStart Then
+                CN = userInfo.Substring(iStart, iPos - iStart)
             Else
-                CN = userInfo.Substring(iPos3)
+                CN = userInfo.Substring(iStart)
             End If
         End If
         If CN <> "" Then
@@ -85,10 +85,10 @@ Module LDAPAddress
 
         res = ""
         ' A count of 1 means the lookup loop runs once.
-        iPos2 = 1
+        iTries = 1
         If CN <> "" Then
 
-            While iPos2 > 0
+            While iTries > 0
                 res = ""
                 LDAPDir = Nothing
                 If res = "" And domain <> "" Then
@@ -137,7 +137,7 @@ Module LDAPAddress
                     Catch ex As Exception
                     End Try
                 End If
-                iPos2 = iPos2 - 1
+                iTries = iTries - 1
                 System.Threading.Thread.Sleep(200)
                 Application.DoEvents()
             End While
