@@ -150,10 +150,10 @@ Module LDAPAddress
         ' Fallback order: an org-to-maildomain mapping in the XML file, then the domain if it
         ' contains the org followed by ".", else "<cn>@<org>.unknown".
         If res = "" Then
-            If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\\LDAPAddresses.xml") Then
+            If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\LDAPAddresses.xml") Then
                 Dim myXMLDoc As New Xml.XmlDocument
                 Dim myNode As Xml.XmlNode
-                myXMLDoc.Load(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\\LDAPAddresses.xml")
+                myXMLDoc.Load(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\LDAPAddresses.xml")
                 Dim xmlRoot As Xml.XmlNode = myXMLDoc.SelectSingleNode("LDAP")
                 Dim xmlDirNode As Xml.XmlNode = xmlRoot.SelectSingleNode("DIR")
                 Dim xmlMailAddr As Xml.XmlNode = xmlRoot.SelectSingleNode("ADDR")
