@@ -156,7 +156,6 @@ Module LDAPAddress
                 myXMLDoc.Load(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\LDAPAddresses.xml")
                 Dim xmlRoot As Xml.XmlNode = myXMLDoc.SelectSingleNode("LDAP")
                 Dim xmlDirNode As Xml.XmlNode = xmlRoot.SelectSingleNode("DIR")
-                Dim xmlMailAddr As Xml.XmlNode = xmlRoot.SelectSingleNode("ADDR")
                 ' Expected layout: <LDAP><DIR><O org="..." maildomain="..."/></DIR></LDAP>; the
                 ' org value is matched exactly.
                 Dim xmlMailAddrNode As Xml.XmlNode = xmlDirNode.SelectSingleNode("O[@org=""" & org & """]")
@@ -247,7 +246,7 @@ Module LDAPAddress
             Exit Sub
         End If
         Try
-            File.AppendAllText(Path.GetTempPath & "forest" & sOrganisation & ".txt", root.Name.ToString & " - " & root.Path.ToString & vbCrLf)
+            File.AppendAllText(Path.GetTempPath & "forest" & sOrganisation & ".txt", root.Name & " - " & root.Path & vbCrLf)
         Catch ex As Exception
 
         End Try
